@@ -74,7 +74,7 @@ Partial Module CodeAlg
         Dim oSbyt As New PropertysSobyt(Окно10КлиентСервер10.MyObj, e, Nothing, "Пришел текст")
         ' Messages have the form "ЧужиеОчки: <total>". The first space-separated token is matched
         ' case-insensitively, and the second is the sender's running total, not a single roll.
-        If returnBoolean(UCase(RunProj.GetObjFromUniqName("_Полезные объекты._Текст").Props.Split(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Receivedtext, " ", 1)) = UCase("ЧужиеОчки:")) Then
+        If UCase(RunProj.GetObjFromUniqName("_Полезные объекты._Текст").Props.Split(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Receivedtext, " ", 1)) = UCase("ЧужиеОчки:") Then
             ' The received total replaces the opponent label rather than being added to it, so a
             ' repeated message does not double-count.
             RunProj.GetObjFromUniqName("Окно1.НадписьЧужиеОчки").Props.Text = RunProj.GetObjFromUniqName("_Полезные объекты._Текст").Props.Split(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Receivedtext, " ", 2)
@@ -94,7 +94,7 @@ Partial Module CodeAlg
         RunProj.GetObjFromUniqName("Окно1.НадписьКубик").Props.Text = Props.RandomNumber("6")
         ' The label holds a running total: "12" plus a roll of "5" becomes 17.
         RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text = ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text) + ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьКубик").Props.Text)
-        If returnBoolean(UCase(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Clientservertype) = UCase("сервер")) Then
+        If UCase(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Clientservertype) = UCase("сервер") Then
             ' The full total is sent, not the roll, to match what the receiver overwrites.
             RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Sendtoclients("ЧужиеОчки: " & RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text)
         Else
@@ -112,11 +112,11 @@ Partial Module CodeAlg
         Dim oSbyt As New PropertysSobyt(Окно10ПроверкаПобеды0.MyObj, e, Nothing, "Изменилось значение")
         ' The limit is inclusive, and the own score is checked first, so a tie at 33 or more
         ' counts as a win here.
-        If returnBoolean(ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text) >= ToDouble("33")) Then
+        If ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text) >= ToDouble("33") Then
             RunProj.GetObjFromUniqName("_Полезные объекты._Показать сообщение").Props.Showmessage("Поздравляем! Вы победили!", "ок", "обычный", "Победа!")
             Окно10Новая_игра0_Changedvalue(Окно10Новая_игра0, Nothing)
         Else
-            If returnBoolean(ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьЧужиеОчки").Props.Text) >= ToDouble("33")) Then
+            If ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьЧужиеОчки").Props.Text) >= ToDouble("33") Then
                 RunProj.GetObjFromUniqName("_Полезные объекты._Показать сообщение").Props.Showmessage("Увы! Вы проиграли!", "ок", "обычный", "Поражение...!")
                 Окно10Новая_игра0_Changedvalue(Окно10Новая_игра0, Nothing)
             End If
@@ -135,7 +135,7 @@ Partial Module CodeAlg
         RunProj.GetObjFromUniqName("Окно1.КнопкаКубик").Props.Enabled = "Нет"
         RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text = "0"
         RunProj.GetObjFromUniqName("Окно1.НадписьЧужиеОчки").Props.Text = "0"
-        If returnBoolean(UCase(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Clientservertype) = UCase("сервер")) Then
+        If UCase(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Clientservertype) = UCase("сервер") Then
             RunProj.GetObjFromUniqName("Окно1.КнопкаКубик").Props.Text = "Бросить кубик"
             RunProj.GetObjFromUniqName("Окно1.КнопкаКубик").Props.Enabled = "Да"
         End If

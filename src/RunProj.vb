@@ -27,9 +27,6 @@ Module RunLib
     Public Function DaOrNet(ByVal text As String) As Boolean
         Return UCase(text) = UCase("Да")
     End Function
-    Public Function returnBoolean(ByVal value As Object) As Boolean
-        Return CBool(value)
-    End Function
     Public Function ToDouble(ByVal text As Object) As Double
         Return Val(text)
     End Function
