@@ -91,7 +91,7 @@ Partial Module CodeAlg
     Public Sub Окно10КнопкаКубик0_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Окно10КнопкаКубик0.Click
         If RunProj.isINITIALIZATED Then Exit Sub
         Dim oSbyt As New PropertysSobyt(Окно10КнопкаКубик0.MyObj, e, Nothing, "Клик")
-        RunProj.GetObjFromUniqName("Окно1.НадписьКубик").Props.Text = Props.RandomNumber("6")
+        RunProj.GetObjFromUniqName("Окно1.НадписьКубик").Props.Text = Props.RandomNumber(6)
         ' The label holds a running total: "12" plus a roll of "5" becomes 17.
         RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text = ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text) + ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьКубик").Props.Text)
         If UCase(RunProj.GetObjFromUniqName("Окно1.КлиентСервер1").Props.Clientservertype) = UCase("сервер") Then
@@ -112,11 +112,11 @@ Partial Module CodeAlg
         Dim oSbyt As New PropertysSobyt(Окно10ПроверкаПобеды0.MyObj, e, Nothing, "Изменилось значение")
         ' The limit is inclusive, and the own score is checked first, so a tie at 33 or more
         ' counts as a win here.
-        If ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text) >= ToDouble("33") Then
+        If ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьВашиОчки").Props.Text) >= 33 Then
             RunProj.GetObjFromUniqName("_Полезные объекты._Показать сообщение").Props.Showmessage("Поздравляем! Вы победили!", "ок", "обычный", "Победа!")
             Окно10Новая_игра0_Changedvalue(Окно10Новая_игра0, Nothing)
         Else
-            If ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьЧужиеОчки").Props.Text) >= ToDouble("33") Then
+            If ToDouble(RunProj.GetObjFromUniqName("Окно1.НадписьЧужиеОчки").Props.Text) >= 33 Then
                 RunProj.GetObjFromUniqName("_Полезные объекты._Показать сообщение").Props.Showmessage("Увы! Вы проиграли!", "ок", "обычный", "Поражение...!")
                 Окно10Новая_игра0_Changedvalue(Окно10Новая_игра0, Nothing)
             End If
