@@ -2,7 +2,7 @@ Partial Module CodeAlg
     Public WithEvents Окно10Окно10 As runF
     Public Sub Окно10Окно10_DisposedEnd(ByVal sender As Object, ByVal e As System.EventArgs) Handles Окно10Окно10.Disposed
         If DaOrNet(Окно10Окно10.Props.MainForm) Then
-            ' Setting isCLOSING first makes the FormClosing handler exit instead of hiding.
+            ' Setting isCLOSING first makes every form's FormClosing handler let it close instead of cancelling.
             proj.isCLOSING = True
             Application.Exit()
         End If
