@@ -75,15 +75,6 @@ End Class
 Public Class runM
     Public Event ChangedValue(ByVal sender As Object, ByVal e As EventArgs)
     Public ReadOnly MyObj As Object = Me
-    Private v As Object
-    Public Property Value As Object
-        Get
-            Return v
-        End Get
-        Set(ByVal value As Object)
-            If Not Equals(value, v) Then v = value : RaiseEvent ChangedValue(Me, EventArgs.Empty)
-        End Set
-    End Property
 End Class
 
 Public Class runPO
