@@ -7,16 +7,11 @@ Public Class RunProj
     End Function
 End Class
 
+' Nothing in this program reads an event's properties, so the record keeps none.
 Public Class PropertysSobyt
-    Public Shared Current As PropertysSobyt
-    Private ReadOnly Previous As PropertysSobyt = Current
-    Public ReadOnly Obj, Args, Value As Object, Name As String
     Public Sub New(ByVal obj As Object, ByVal args As Object, ByVal value As Object, ByVal name As String)
-        Me.Obj = obj : Me.Args = args : Me.Value = value : Me.Name = name
-        Current = Me
     End Sub
     Public Sub Zavershit()
-        Current = Previous
     End Sub
 End Class
 
